@@ -40,7 +40,7 @@ Public Class GalbeNo
     Dim Titulo_campo3 As String = ""
     Dim Titulo_campo4 As String = ""
     Dim cnn As New SqlClient.SqlConnection
-    Dim dtResultado As DataTable
+    Dim dtResultado As New DataTable("dtResultado")
     Dim sql As String = ""
     Dim Codigo As String
     Dim NumCodigo As String
@@ -291,10 +291,6 @@ Public Class GalbeNo
     End Sub
 
     Private Sub Texto()
-        ' Replaces the table with an empty one. Because Load calls this, rows loaded by
-        ' CargarGrillaRegistros before Load are discarded, so load after the control has been
-        ' shown.
-        dtResultado = New DataTable("dtResultado")
         opCodigo.Text = "&Codigo"
         opDescripcion.Text = "&Descripción"
         CheckBox1.Text = "De&scendente"
@@ -356,8 +352,8 @@ Public Class GalbeNo
         Dim ts1 As System.Windows.Forms.DataGridTableStyle
         Dim cs1, cs2 As System.Windows.Forms.DataGridTextBoxColumn
         ts1 = New System.Windows.Forms.DataGridTableStyle
-        ' Must equal the DataTable name, "dtResultado", set in Texto and CargarBuscadorGrilla, or
-        ' the style is not applied.
+        ' Must equal the DataTable name, "dtResultado", set where dtResultado is declared and in
+        ' CargarBuscadorGrilla, or the style is not applied.
         ts1.MappingName = "dtResultado"
         ts1.AlternatingBackColor = System.Drawing.Color.SkyBlue
         ts1.AllowSorting = False
