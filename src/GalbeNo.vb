@@ -689,6 +689,7 @@ Public Class GalbeNo
                 End If
             Case Else
         End Select
+        TxtBuscar.Focus()
 
         ' Enter commits the current row and sets encontrado, even when the row came only from
         ' arrow navigation.
