@@ -72,10 +72,6 @@ Public Class SqlServerStandIn
                             Send(stream, Execute(db, text, New Dictionary(Of String, Object), False))
                         Case &H3 ' RPC
                             Send(stream, RunProcedure(db, message))
-                        Case &H6 ' attention
-                            Dim answer As New BinaryWriter(New MemoryStream)
-                            WriteDone(answer, &HFD, &H20, 0, 0)
-                            Send(stream, CType(answer.BaseStream, MemoryStream).ToArray())
                     End Select
                 Loop
             Catch ex As IOException
@@ -174,26 +170,15 @@ Public Class SqlServerStandIn
         Return Execute(db, statement, values, True)
     End Function
 
-    ''' <summary>A parameter's TYPE_INFO and value: NVARCHAR (also as max) and INTN.</summary>
+    ''' <summary>A parameter's TYPE_INFO and value: NVARCHAR up to 4000 characters, and INTN.</summary>
     Private Function ReadValue(ByVal message As BinaryReader) As Object
         Dim type As Byte = message.ReadByte()
         Select Case type
             Case &HE7
-                Dim maxLength As Integer = message.ReadUInt16()
-                message.ReadBytes(5) ' collation
-                If maxLength <> &HFFFF Then
-                    Dim length As Integer = message.ReadUInt16()
-                    If length = &HFFFF Then Return DBNull.Value
-                    Return Encoding.Unicode.GetString(message.ReadBytes(length))
-                End If
-                If message.ReadUInt64() = ULong.MaxValue Then Return DBNull.Value
-                Dim text As New MemoryStream
-                Do
-                    Dim chunk As Integer = message.ReadInt32()
-                    If chunk = 0 Then Exit Do
-                    text.Write(message.ReadBytes(chunk), 0, chunk)
-                Loop
-                Return Encoding.Unicode.GetString(text.ToArray())
+                message.ReadBytes(7) ' maximum length, collation
+                Dim length As Integer = message.ReadUInt16()
+                If length = &HFFFF Then Return DBNull.Value
+                Return Encoding.Unicode.GetString(message.ReadBytes(length))
             Case &H26
                 message.ReadByte()
                 Select Case message.ReadByte()
@@ -215,6 +200,7 @@ Public Class SqlServerStandIn
                              ByVal values As Dictionary(Of String, Object), ByVal inProcedure As Boolean) As Byte()
         Dim answer As New BinaryWriter(New MemoryStream, Encoding.Unicode)
         Dim doneToken As Byte = If(inProcedure, CByte(&HFF), CByte(&HFD))
+        Dim finalToken As Byte = If(inProcedure, CByte(&HFE), CByte(&HFD))
         Dim affected As Integer = -1
         Try
             Using command As New SqliteCommand(statement, db)
@@ -236,15 +222,11 @@ Public Class SqlServerStandIn
                     affected = reader.RecordsAffected
                 End Using
             End Using
-            If affected >= 0 Then
-                WriteDone(answer, If(inProcedure, CByte(&HFE), CByte(&HFD)), DoneCount, 0, affected)
-            Else
-                WriteDone(answer, If(inProcedure, CByte(&HFE), CByte(&HFD)), 0, 0, 0)
-            End If
+            WriteDone(answer, finalToken, If(affected >= 0, DoneCount, 0), 0, Math.Max(affected, 0))
         Catch ex As Exception
             answer = New BinaryWriter(New MemoryStream, Encoding.Unicode)
             WriteError(answer, ex.Message)
-            WriteDone(answer, If(inProcedure, CByte(&HFE), CByte(&HFD)), DoneError, 0, 0)
+            WriteDone(answer, finalToken, DoneError, 0, 0)
         End Try
         Return CType(answer.BaseStream, MemoryStream).ToArray()
     End Function
