@@ -900,6 +900,9 @@ Public Class GalbeNo
             da.Fill(dt)
             Return dt
         Catch ex As Exception
+            ' A failed query is shown, and the table comes back empty rather than Nothing.
+            MsgBox(ex.Message, MsgBoxStyle.Critical, "Buscador")
+            Return dt
         End Try
     End Function
 

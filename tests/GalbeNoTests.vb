@@ -223,7 +223,9 @@ Public Class GalbeNoTests
         Assert.Equal({"ACME SA", "BETA SRL", "CASA O'BRIEN", "DELTA ACME"}, porDescripcion.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DESCRIPCION"))))
         Assert.Equal("ROSARIO", porDescripcion.Rows(0)("CAMPO2"))
         Assert.False(porDescripcion.Columns.Contains("CAMPO1"))
-        Assert.Null(buscador.CargarBuscadorGrilla("NO_EXISTE", "ID", "NUMERO", "NOMBRE", "1", 0, cnn))
+        Dim fallida As DataTable = Nothing
+        Assert.Contains("NO_EXISTE", Mensaje(Sub() fallida = buscador.CargarBuscadorGrilla("NO_EXISTE", "ID", "NUMERO", "NOMBRE", "1", 0, cnn)))
+        Assert.Equal(0, fallida.Rows.Count)
     End Sub
 
     <Theory>
