@@ -669,23 +669,24 @@ Public Class GalbeNo
                 If dtResultado.DefaultView.Count > 0 Then
                     dgResultado.UnSelect(dgResultado.CurrentRowIndex)
                     ' Down wraps from the last row to the first, Up from the first to the last.
-                    ' condicion is set so the text copied on row change does not refilter.
+                    ' condicion is set before the move, so the row change copies the row's value
+                    ' into the text box and that text does not refilter.
+                    condicion = True
                     If dgResultado.CurrentRowIndex = dtResultado.DefaultView.Count - 1 Then
                         dgResultado.CurrentRowIndex = 0
                     Else
                         dgResultado.CurrentRowIndex += 1
                     End If
-                    condicion = True
                 End If
             Case Keys.Up
                 If dtResultado.DefaultView.Count > 0 Then
                     dgResultado.UnSelect(dgResultado.CurrentRowIndex)
+                    condicion = True
                     If dgResultado.CurrentRowIndex = 0 Then
                         dgResultado.CurrentRowIndex = dtResultado.DefaultView.Count - 1
                     Else
                         dgResultado.CurrentRowIndex -= 1
                     End If
-                    condicion = True
                 End If
             Case Else
         End Select
