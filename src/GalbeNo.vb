@@ -157,7 +157,7 @@ Public Class GalbeNo
         End Set
     End Property
 
-    <System.ComponentModel.DefaultValue("soporte@ejemplo.example"), System.ComponentModel.Category("Buscador"), _
+    <System.ComponentModel.DefaultValue(""), System.ComponentModel.Category("Buscador"), _
      System.ComponentModel.Description("Titulo que se mostrará en el Form del Buscador, si se omite  se tomará el nombre de la Tabla")> _
      Public Property TituloBuscador() As String
         Get
