@@ -568,12 +568,12 @@ Public Class GalbeNo
 
     Private Sub TxtBuscar_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TxtBuscar.TextChanged
         ' The filter column is picked on every change, even when no filtering follows.
-        If opCodigo.Checked = True Then Filtro = "NUMCODIGO".Trim
-        If opDescripcion.Checked = True Then Filtro = "DESCRIPCION".Trim
-        If optCampo1.Checked = True Then Filtro = "CAMPO1".Trim
-        If optCampo2.Checked = True Then Filtro = "CAMPO2".Trim
-        If optCampo3.Checked = True Then Filtro = "CAMPO3".Trim
-        If optCampo4.Checked = True Then Filtro = "CAMPO4".Trim
+        If opCodigo.Checked = True Then Filtro = "NUMCODIGO"
+        If opDescripcion.Checked = True Then Filtro = "DESCRIPCION"
+        If optCampo1.Checked = True Then Filtro = "CAMPO1"
+        If optCampo2.Checked = True Then Filtro = "CAMPO2"
+        If optCampo3.Checked = True Then Filtro = "CAMPO3"
+        If optCampo4.Checked = True Then Filtro = "CAMPO4"
         If condicion = False Then Filtrar()
     End Sub
 
