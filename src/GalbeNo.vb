@@ -543,16 +543,14 @@ Public Class GalbeNo
 
     Private Sub Filtrar()
         Try
-            Dim Vistas As DataTable = dtResultado
             ' Substring match anywhere in the chosen column. Single quotes are doubled so typed
             ' text cannot end the filter literal. For example O'BRIEN becomes LIKE '%O''BRIEN%'.
             ' With no option checked Filtro is empty, the expression is rejected, and the error is
             ' swallowed.
-            Vistas.DefaultView.RowFilter = Filtro & " LIKE '%" & TxtBuscar.Text.Trim.Replace("'", "''") & "%'"
+            dtResultado.DefaultView.RowFilter = Filtro & " LIKE '%" & TxtBuscar.Text.Trim.Replace("'", "''") & "%'"
             Label2.Text = (dgResultado.CurrentRowIndex + 1).ToString & "  de " & _
             (dtResultado.DefaultView.Count).ToString
             Mostrar_datagrid()
-            Vistas = Nothing
             ' After a filter the first matching row becomes current, which fires
             ' CurrentCellChanged.
             If dtResultado.DefaultView.Count > 0 Then
