@@ -436,7 +436,6 @@ Public Class GalbeNo
             ' still keeps the styles and binding.
             If dtResultado.Rows.Count <> 0 Then
                 dgResultado.DataSource = dtResultado
-                Dim dc As DataGridCell = New DataGridCell(dtResultado.Rows.Count - 1, 0)
             Else
                 ' On an empty load the styles are dropped, which is why CargarGrillaRegistros
                 ' calls MakeStyle after this.
