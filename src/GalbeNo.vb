@@ -498,8 +498,7 @@ Public Class GalbeNo
             Next
             dgResultado.Select(hti.Row)
         End If
-        Dim xx As Integer = dgResultado.CurrentRowIndex
-        If xx >= 0 Then
+        If dgResultado.CurrentRowIndex >= 0 Then
             Codigo = dgResultado.Item(dgResultado.CurrentRowIndex, 0).ToString.Trim
             NumCodigo = dgResultado.Item(dgResultado.CurrentRowIndex, 1).ToString.Trim
             Descripcion = dgResultado.Item(dgResultado.CurrentRowIndex, 2).ToString.Trim
